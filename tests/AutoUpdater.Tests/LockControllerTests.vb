@@ -25,6 +25,7 @@ Public Class LockControllerTests
     Assert.InRange((Date.Now - CDate(buf(0))).TotalSeconds, -1, 5)
     Assert.Equal({My.Computer.Name, My.User.Name, Guid.ToString, "更新のお知らせ"}, buf.Skip(1))
     Assert.NotEqual("", buf(2))
+    Assert.Equal("更新のお知らせ", Notify())
     Assert.True(Check())
     Release()
     Assert.False(Check())

@@ -27,6 +27,7 @@ Public Class ProgramTests
     Dim result As Integer = -1
     Dim runner As New Thread(Sub() result = Program.Main({lock, "自分の更新"}))
     runner.SetApartmentState(ApartmentState.STA)
+    runner.IsBackground = True
     runner.Start()
     WaitFor(Function() Application.OpenForms.Count = 1 AndAlso Application.OpenForms(0).Controls("MessageLabel").Text = "他の更新中")
     Thread.Sleep(500)
