@@ -70,9 +70,9 @@ Public Class LockController
           ' when both sides use the same culture settings.
           Dim base As Date = CDate(buf(0))
           Dim span As TimeSpan = Date.Now - base
-          ' A lock counts as fresh for 600 seconds: a stamp written 9 minutes ago gives 540 and
-          ' returns True. A stamp in the future gives a negative span and also counts as fresh.
-          If span.TotalSeconds <= 600 Then
+          ' A lock counts as fresh for ArraivalTimeSpan seconds: with 60, a stamp written 50 seconds
+          ' ago returns True. A stamp in the future gives a negative span and also counts as fresh.
+          If span.TotalSeconds <= ArraivalTimeSpan Then
             Return True
           End If
         Catch ex As Exception
@@ -163,10 +163,11 @@ Public Class LockController
 
   Public Shared Function Release() As Boolean
     Try
-      ' Deletion errors are logged and not raised.
+      ' Deletion errors are logged and not raised; they give False.
       If System.IO.File.Exists(FileName) Then
         System.IO.File.Delete(FileName)
       End If
+      Return True
     Catch ex As Exception
       Logger.WarnOut("[LockController.Release -> Exception]", ex)
     End Try

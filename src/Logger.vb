@@ -287,6 +287,9 @@ Public Class Logger
     End Set
   End Property
 
+  '同時に書き込むスレッドを一つずつ通すためのロック
+  Private Shared ReadOnly m_logLock As New Object
+
   ' -------------------------------------------------------------------------------
   ' デバッグログを出力(パラメータ有り)
   ' -------------------------------------------------------------------------------
@@ -408,17 +411,21 @@ Public Class Logger
     Try
       ' Appends in the system ANSI code page, opening and closing the file on every call. A
       ' failure here is swallowed and also skips the mail.
-      Using sw As New StreamWriter(LogFilePath, True, System.Text.Encoding.Default)
-        Dim tw As TextWriter = TextWriter.Synchronized(sw)
-        Try
-          tw.WriteLine(logstr)
-          tw.Flush()
-        Finally
-          If sw IsNot Nothing Then
-            sw.Close()
-          End If
-        End Try
-      End Using
+      ' Threads of this process take turns, as a second open of the file fails while one is
+      ' open; the Synchronized wrapper below is made anew on each call and orders nothing.
+      SyncLock m_logLock
+        Using sw As New StreamWriter(LogFilePath, True, System.Text.Encoding.Default)
+          Dim tw As TextWriter = TextWriter.Synchronized(sw)
+          Try
+            tw.WriteLine(logstr)
+            tw.Flush()
+          Finally
+            If sw IsNot Nothing Then
+              sw.Close()
+            End If
+          End Try
+        End Using
+      End SyncLock
       ' Mail goes out only for ERROR with an exception and ErrorMailSend set. The body is the
       ' exception text alone, without the message or object dump.
       If (ex Is Nothing) OrElse (lv <> LEVEL.ERROR) OrElse (ErrorMailSend = False) Then

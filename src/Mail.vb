@@ -30,38 +30,42 @@ Public Class Mail
                              Optional ByVal attachementFileNames As IList(Of String) = Nothing,
                              Optional ByVal smtpPort As Integer = 25)
 
-    Dim msg As New MailMessage
+    ' Disposing closes the attachment files whether sending succeeds or throws. Mono's message
+    ' leaves its attachments open when disposed, so their collection is disposed as well.
+    Using msg As New MailMessage, attachments As AttachmentCollection = msg.Attachments
 
-    With msg
-      ' Each address is parsed by MailAddress, which throws on malformed text before anything is
-      ' sent.
-      setAddressCollection(.To, toAddressList)
-      .From = New MailAddress(fromAddress)
-      setAddressCollection(.CC, ccAddressList)
-      setAddressCollection(.Bcc, bccAddressList)
-      setAttachmentCollection(.Attachments, attachementFileNames)
-      ' Encodings are looked up by name, and an unknown name throws ArgumentException.
-      .SubjectEncoding = Encoding.GetEncoding(subjectEncoding)
-      .BodyEncoding = Encoding.GetEncoding(bodyEncoding)
-      .IsBodyHtml = isBodyHtml
-      .DeliveryNotificationOptions = deliveryNotificationOptions
-      .Priority = priority
-      .Subject = subject
-      .Body = body
-    End With
+      With msg
+        ' Each address is parsed by MailAddress, which throws on malformed text before anything is
+        ' sent.
+        setAddressCollection(.To, toAddressList)
+        .From = New MailAddress(fromAddress)
+        setAddressCollection(.CC, ccAddressList)
+        setAddressCollection(.Bcc, bccAddressList)
+        setAttachmentCollection(.Attachments, attachementFileNames)
+        ' Encodings are looked up by name, and an unknown name throws ArgumentException.
+        .SubjectEncoding = Encoding.GetEncoding(subjectEncoding)
+        .BodyEncoding = Encoding.GetEncoding(bodyEncoding)
+        .IsBodyHtml = isBodyHtml
+        .DeliveryNotificationOptions = deliveryNotificationOptions
+        .Priority = priority
+        .Subject = subject
+        .Body = body
+      End With
 
-    Dim smtp As New SmtpClient
-    With smtp
-      .Host = smtpHostName
-      .Port = smtpPort
-      .UseDefaultCredentials = useDefaultCredentials
-      ' Explicit credentials are set only when default credentials are off; otherwise the user
-      ' name and password are ignored.
-      If useDefaultCredentials = False Then
-        .Credentials = New System.Net.NetworkCredential(smtpUserName, smtpPassword)
-      End If
-      .Send(msg)
-    End With
+      Using smtp As New SmtpClient
+        With smtp
+          .Host = smtpHostName
+          .Port = smtpPort
+          .UseDefaultCredentials = useDefaultCredentials
+          ' Explicit credentials are set only when default credentials are off; otherwise the user
+          ' name and password are ignored.
+          If useDefaultCredentials = False Then
+            .Credentials = New System.Net.NetworkCredential(smtpUserName, smtpPassword)
+          End If
+          .Send(msg)
+        End With
+      End Using
+    End Using
   End Sub
 
   Public Shared Sub SendMail(ByVal smtpHostName As String,

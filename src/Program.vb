@@ -28,8 +28,8 @@ Public Module Program
           If (buf IsNot Nothing) AndAlso (Not ours) AndAlso LockController.Arraival(buf) Then
             ' Another process holds a fresh lock: show its notice and wait.
             form.ShowText(LockController.Notify(buf))
-          ElseIf (Not ours) OrElse ((Date.Now - written).TotalSeconds >= LockController.ArraivalTimeSpan) Then
-            ' Take the lock, or rewrite it so that it stays fresh to the others.
+          ElseIf (Not ours) OrElse ((Date.Now - written).TotalSeconds >= LockController.ArraivalTimeSpan / 2) Then
+            ' Take the lock, or rewrite it before it goes stale to the others.
             LockController.Write(notice)
             written = Date.Now
             form.ShowText(notice)

@@ -13,6 +13,7 @@ Public Class LockControllerTests
     Logger.LogFilePath = Log
     Logger.LogOutLevel = Logger.LEVEL.DEBUG
     Logger.AllowLogOut = True
+    ArraivalTimeSpan = 60
   End Sub
 
   <Fact>
@@ -47,7 +48,10 @@ Public Class LockControllerTests
   End Sub
 
   <Fact>
-  Public Sub ArraivalCountsSixHundredSeconds()
+  Public Sub ArraivalCountsArraivalTimeSpanSeconds()
+    Assert.True(Arraival({Date.Now.AddSeconds(-50).ToString}))
+    Assert.False(Arraival({Date.Now.AddSeconds(-120).ToString}))
+    ArraivalTimeSpan = 600
     Assert.True(Arraival({Date.Now.AddSeconds(-540).ToString}))
     Assert.False(Arraival({Date.Now.AddSeconds(-700).ToString}))
     Assert.True(Arraival({Date.Now.AddSeconds(300).ToString}))

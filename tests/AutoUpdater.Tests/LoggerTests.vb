@@ -29,6 +29,12 @@ Public Class LoggerTests
   End Sub
 
   <Fact>
+  Public Sub ThreadsLoggingAtOnceLoseNoRecord()
+    Threading.Tasks.Parallel.For(0, 200, Sub(i) Logger.InfoOut("parallel " & i))
+    Assert.Equal(200, Records().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+  End Sub
+
+  <Fact>
   Public Sub FiltersDropRecords()
     Logger.DebugOut("debug message")
     Logger.LogOutLevel = Logger.LEVEL.WARN

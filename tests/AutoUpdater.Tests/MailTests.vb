@@ -70,6 +70,10 @@ Public Class MailTests
     Assert.Equal("更新のお知らせ " & Token, Subject(msg))
     Assert.Contains("本文 " & Token, Unquote(msg))
     Assert.Contains("filename=" & Token & ".txt", msg)
+    File.WriteAllText(attachment, "sent")
+    Assert.ThrowsAny(Of SmtpException)(Sub() Mail.SendMail("127.0.0.1", "one@example.test", "from@example.test", Token, "body", False,
+                                                          attachementFileNames:=New List(Of String) From {attachment}, smtpPort:=1))
+    File.WriteAllText(attachment, "failed")
   End Sub
 
   <Fact>
