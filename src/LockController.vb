@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Shared state lives in a lock file of up to five Shift_JIS lines: timestamp, computer name, user

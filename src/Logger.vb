@@ -1,6 +1,4 @@
 Imports System.IO
-Imports System.Text
-Imports System.Security
 Imports System.Net.Mail
 Imports System.Reflection
 

@@ -1,7 +1,5 @@
-Imports System.Net
 Imports System.Text
 Imports System.Net.Mail
-Imports System.Runtime.InteropServices
 
 ''' <summary>
 ''' Thin wrapper over System.Net.Mail. Every failure, such as a malformed address, unknown encoding
