@@ -39,7 +39,6 @@ Public Class LockController
     Using fs As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
       Using sr As New StreamReader(fs, Encoding.GetEncoding("shift_jis"))
         Dim tr As TextReader = TextReader.Synchronized(sr)
-        buf = Nothing
         Try
           While sr.EndOfStream = False
             ' The array grows one slot per line. An empty file leaves buf as Nothing, which every

@@ -349,7 +349,7 @@ Public Class Logger
     End If
 
     'ログレベルのチェック
-    If (CType(LogOutLevel, Integer) > CType(lv, Integer)) = True Then
+    If LogOutLevel > lv Then
       'ログの出力レベルが所望のレベルより高い場合、ログは出力しない
       Return
     End If
@@ -474,7 +474,7 @@ Public Class Logger
               .WriteLine(StrDup(50, "="))
             End If
             .WriteLine("No:" & exno.ToString)
-            .WriteLine(exi.GetType.Name.ToString)
+            .WriteLine(exi.GetType.Name)
             .WriteLine("(呼び出しスタック)" & exi.Source)
             .WriteLine("(内部メッセージ  )" & exi.Message)
             If IsNothing(exi.TargetSite) = False Then
@@ -504,7 +504,7 @@ Public Class Logger
       End With
       info = sb.ToString()
     Catch exp As Exception
-      info = "例外情報の取得に失敗しました" & vbCrLf & exp.GetType.Name.ToString
+      info = "例外情報の取得に失敗しました" & vbCrLf & exp.GetType.Name
     End Try
 
     Return info
